@@ -261,6 +261,20 @@ namespace ComInterop
         }
 
         /// <summary>
+        /// Flags for CorBindToRuntimeEx. No member is declared, since no caller names one.
+        /// </summary>
+        public enum STARTUP_FLAGS
+        {
+        }
+
+        [ComImport()]
+        [Guid("CB2F6722-AB3A-11d2-9C40-00C04FA30A3E")]
+        [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+        public interface ICorRuntimeHost
+        {
+        }
+
+        /// <summary>
         /// API Calls to mscoree.dll
         /// </summary>
         public class API

@@ -317,6 +317,22 @@ namespace ComInterop
         ILK_POSITIVE_INFINITY = 3
     }
 
+    /// <summary>
+    /// Only Read, its first method, is declared. A failing HRESULT from Read is thrown.
+    /// </summary>
+    [ComImport()]
+    [Guid("55272A00-42CB-11CE-8135-00AA004BB851")]
+    [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+    public interface IPropertyBag
+    {
+        void Read(
+            [In(), MarshalAs(UnmanagedType.LPWStr)]
+            string pszPropName,
+            out object pVar,
+            [In()]
+            IErrorLog pErrorLog);
+    }
+
     [ComImport()]
     [Guid("00000000-0000-0000-C000-000000000046")]
     [ComVisibleAttribute(false)]
@@ -402,6 +418,12 @@ namespace ComInterop
         public byte peGreen;
         public byte peBlue;
         public byte peFlags;
+    }
+
+    public struct POINT
+    {
+        public int x;
+        public int y;
     }
     #pragma warning restore 1591
 }
