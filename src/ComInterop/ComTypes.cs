@@ -306,7 +306,7 @@ namespace ComInterop
             [In(), MarshalAs(UnmanagedType.LPWStr)]
             string pszPropName,
             [In()]
-            System.Runtime.InteropServices.EXCEPINFO pExcepInfo);
+            ref System.Runtime.InteropServices.EXCEPINFO pExcepInfo);
     }
 
     public enum INTERVAL_LIMIT_KIND
