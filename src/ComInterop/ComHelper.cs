@@ -74,7 +74,7 @@ namespace ComInterop
                 // boxed. Its return value is the interface pointer, not the HRESULT.
                 MethodBuilder methodBuilder = modBuilder.DefineGlobalMethod(
                     DllGetClassObject,
-                    MethodAttributes.Public|MethodAttributes.FamANDAssem | MethodAttributes.Family | MethodAttributes.Static,
+                    MethodAttributes.Public | MethodAttributes.Static,
                     returnType,
                     parameterTypes);
 
