@@ -33,7 +33,7 @@ namespace ComInterop
         {
             // A zero address from GetProcAddress, for a missing export or a bad module, makes the
             // overload below return false, so null is returned.
-            IClassFactory iFactory = null;
+            IClassFactory iFactory;
             IntPtr procAddr = NativeMethods.GetProcAddress(hModule, DllGetClassObject);
 
             GetIClassFactory(procAddr, classId, out iFactory);
